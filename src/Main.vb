@@ -226,7 +226,7 @@ Module Main
             Console.Write("Assembling foreground tileset... ")
             ' There is one row per full group of 13 tiles. Any tiles past the last full group are
             ' not drawn.
-            Dim FGmap As New Bitmap(288, GraphicInfo.Tiles.Count \ 13 * 16)
+            Dim FGmap As New Bitmap(288, (GraphicInfo.Tiles.Count \ 13) * 16)
             Using FGgfx As Graphics = Graphics.FromImage(FGmap)
                 Dim Row As Integer
                 For Row = 1 To GraphicInfo.Tiles.Count \ 13
@@ -236,7 +236,7 @@ Module Main
                     Next
                 Next
                 ' Columns 13-17 (x 208 to 288) have no source tile, so they get a solid fill.
-                FGgfx.FillRectangle(Brushes.DarkSalmon, 208, 0, 80, GraphicInfo.Tiles.Count \ 13 * 16)
+                FGgfx.FillRectangle(Brushes.DarkSalmon, 208, 0, 80, (GraphicInfo.Tiles.Count \ 13) * 16)
             End Using
             FGmap.Save(AdepsCfg.GraphicsFiles.MaskedBmp)
             Console.WriteLine("OK.")
