@@ -265,7 +265,9 @@ Module Main
                     For TileNum As UShort = 1 To 255
                         Dim TileImg As Bitmap = Abiathar.Main.HexComposite(2, TileNum)
                         ' Slot n sits at column n mod 18, row n \ 18. Slot 255 is at (48, 224),
-                        ' which is inside the 15-row bitmap.
+                        ' which is inside the 15-row bitmap. Under Mono, an image drawn with SourceCopy
+                        ' replaces everything outside it too, so each drawing is clipped to its slot.
+                        IPgfx.SetClip(New Rectangle((TileNum Mod 18) * 16, (TileNum \ 18) * 16, 16, 16))
                         IPgfx.DrawImage(TileImg, (TileNum Mod 18) * 16, (TileNum \ 18) * 16)
                     Next
 
@@ -300,6 +302,7 @@ Module Main
                                 Loop
                             End Using
                         End Using
+                        IPgfx.SetClip(New Rectangle((DefNum Mod 18) * 16, (DefNum \ 18) * 16, 16, 16))
                         IPgfx.FillRectangle(Brushes.Transparent, (DefNum Mod 18) * 16, (DefNum \ 18) * 16, 16, 16)
                         IPgfx.DrawImage(DestSprite, (DefNum Mod 18) * 16, (DefNum \ 18) * 16)
                     Next
