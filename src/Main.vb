@@ -440,8 +440,9 @@ Module Main
                     Dim CurrentSprite As UShort = inputLev.Infoplane(CounterW - 1, CounterH - 1)
                     ' Only values of 256 or more are read back as an absolute position with X in
                     ' the high byte and turned into an offset from this cell. Cells whose
-                    ' background plane is 1 keep their value.
-                    If Not Command.LevelsOnly AndAlso CurrentSprite >= 256 AndAlso inputLev.Background(CounterW - 1, CounterH - 1) <> 1 Then
+                    ' background plane is 1 keep their value, and so does level 80, whose values
+                    ' Tharify keeps raw.
+                    If Not Command.LevelsOnly AndAlso Level.Key <> 80 AndAlso CurrentSprite >= 256 AndAlso inputLev.Background(CounterW - 1, CounterH - 1) <> 1 Then
                         Dim NewSpriteX As Integer = CurrentSprite >> 8
                         Dim NewSpriteY As Integer = CurrentSprite Mod 256
                         If NewSpriteX >= 0 AndAlso NewSpriteY >= 0 AndAlso NewSpriteX < inputLev.Width AndAlso NewSpriteY < inputLev.Height Then
