@@ -33,7 +33,7 @@ Public Class JobTests
         Directory.Delete(Game, True)
     End Sub
 
-    ' Tile 30 at (0, 0), Keen at (0, 1), and at (1, 1) the packed offset X + 2, Y + 1.
+    ' Tile 30 at (0, 0) and 12 at (4, 3); Keen at (0, 1), and at (1, 1) the packed offset X + 2, Y + 1.
     Private Shared Function SampleLevel() As FMod.VortLevel
         Dim Level As New FMod.VortLevel(5, 4)
         Level.Tiles(0, 0) = 30
