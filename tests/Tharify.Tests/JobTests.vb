@@ -92,6 +92,8 @@ Public Class JobTests
         Assert.Empty(Directory.GetFiles(Game, "*.ADEPS"))
     End Sub
 
+    ' Checks that both LEVELnn files hold the sample level, then deletes them, so that a later
+    ' check sees only what the next run writes.
     Private Sub AssertLevelsRestored()
         For Each Name In {"LEVEL01.CK1", "LEVEL80.CK1"}
             Dim Level = FMod.VortLevel.FromFile(Path.Combine(Game, Name))
