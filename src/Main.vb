@@ -151,7 +151,7 @@ Module Main
             Else
                 SpewHelp()
             End If
-        Catch ex As IndexOutOfRangeException
+        Catch ex As Exception When TypeOf ex Is IndexOutOfRangeException OrElse TypeOf ex Is ArgumentOutOfRangeException
             SpewHelp()
         Catch ex As Exception
             Console.WriteLine(ex.GetType().Name & ": " & ex.Message)
@@ -204,7 +204,7 @@ Module Main
         If Not GraphicInfo Is Nothing Then _
         AdepsCfg.EgaSettings = New Abiathar.AbiatharFileConfig.GraphSettings With {
             .BackTileCount = 2,
-            .ForeTileCount = GraphicInfo.Tiles.Count / 13 * 18
+            .ForeTileCount = (GraphicInfo.Tiles.Count \ 13) * 18
         }
         AdepsCfg.MapEdgeTile = 144
 
