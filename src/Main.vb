@@ -53,11 +53,11 @@ Module Main
                                 ' /ega. An unset EgaHead is Nothing, which VB compares equal to
                                 ' "".
                                 If ThisConfig.EgaHead <> "" Then ErrorAbort("/ext must be specified before /ega")
-                                Dim tuple = My.Application.CommandLineArgs(CurrentArg + 1).ToUpper
-                                ThisConfig.LevelExt = tuple
-                                ThisConfig.EgaHead = "EGAHEAD." & tuple
-                                ThisConfig.EgaLatch = "EGALATCH." & tuple
-                                ThisConfig.EgaSprit = "EGASPRIT." & tuple
+                                Dim Extension = My.Application.CommandLineArgs(CurrentArg + 1).ToUpper
+                                ThisConfig.LevelExt = Extension
+                                ThisConfig.EgaHead = "EGAHEAD." & Extension
+                                ThisConfig.EgaLatch = "EGALATCH." & Extension
+                                ThisConfig.EgaSprit = "EGASPRIT." & Extension
                                 CurrentArg += 1
                             Case "/adeps"
                                 If ConfigIn <> "" Then ErrorAbort("/adeps cannot be used with /conf")
@@ -272,7 +272,7 @@ Module Main
                     Next
 
                     Dim DefNum As Integer = 0
-                    ' Entries are split on CR LF. A line with fewer than two words makes PartC(1)
+                    ' Entries are split on CR LF. A line with fewer than two words makes Parts(1)
                     ' throw, which Main reports as invalid parameters.
                     Dim SsiDataEntries() As String = Split(SsiData, vbNewLine)
                     For Each DefLine As String In SsiDataEntries
@@ -281,22 +281,22 @@ Module Main
                         ' a token are single digits x1 y1 x2 y2 in quarter-tile units, and the
                         ' first character is not read. Digits 0044 draw a diagonal from (0,0) to
                         ' (16,16).
-                        Dim PartC() As String = Split(DefLine, " ")
-                        If PartC(0) = "Commander_Keen" Then
+                        Dim Parts() As String = Split(DefLine, " ")
+                        If Parts(0) = "Commander_Keen" Then
                             ' Entries fill slots in line order starting at 1, but the
                             ' Commander_Keen entry always goes to slot 255.
                             DefNum = 255
                         End If
-                        Dim SourceSprite As Bitmap = MaskBitmap16ToImage(GraphicInfo.Sprites(PartC(1)).Image)
+                        Dim SourceSprite As Bitmap = MaskBitmap16ToImage(GraphicInfo.Sprites(Parts(1)).Image)
                         Dim DestSprite As New Bitmap(16, 16)
                         Using DefGfx As Graphics = Graphics.FromImage(DestSprite)
                             Using DefPen As New Pen(Brushes.Red, 2)
                                 DefGfx.DrawImage(SourceSprite, 0, 0, 16, 16)
 
                                 Dim LineCounter As Integer = 2
-                                Do While LineCounter <= PartC.Length - 1
-                                    Dim LineA As New Point(CInt(PartC(LineCounter).Substring(1, 1)) * 4, CInt(PartC(LineCounter).Substring(2, 1)) * 4)
-                                    Dim LineB As New Point(CInt(PartC(LineCounter).Substring(3, 1)) * 4, CInt(PartC(LineCounter).Substring(4, 1)) * 4)
+                                Do While LineCounter <= Parts.Length - 1
+                                    Dim LineA As New Point(CInt(Parts(LineCounter).Substring(1, 1)) * 4, CInt(Parts(LineCounter).Substring(2, 1)) * 4)
+                                    Dim LineB As New Point(CInt(Parts(LineCounter).Substring(3, 1)) * 4, CInt(Parts(LineCounter).Substring(4, 1)) * 4)
                                     DefGfx.DrawLine(DefPen, LineA, LineB)
                                     LineCounter += 1
                                 Loop
@@ -406,12 +406,12 @@ Module Main
         ' Load ADEPS
         Console.Write("Opening ADEPS compound... ")
         Dim AdepsCfg As New Abiathar.AbiatharFileConfig
-        Using ori As New StreamReader(Command.AdepsFile)
+        Using sr As New StreamReader(Command.AdepsFile)
             ' These skip the two header lines Tharify writes (VERSION and Core). The write order
             ' there and this read order must stay in step.
-            ori.ReadLine()
-            ori.ReadLine()
-            DirectCast(AdepsCfg, Abiathar.Interop.FleexConfig).Load(ori)
+            sr.ReadLine()
+            sr.ReadLine()
+            DirectCast(AdepsCfg, Abiathar.Interop.FleexConfig).Load(sr)
         End Using
         Console.WriteLine("OK.")
 
