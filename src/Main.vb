@@ -326,7 +326,7 @@ Module Main
                 Console.Write("Converting " & VLevel.Name & "... ")
                 Dim LevNum = CInt(VLevel.Name.Substring(5, 2))
                 Dim InputLevel As FMod.VortLevel = FMod.VortLevel.FromFile(VLevel.Name)
-                Dim OutputLevel As New FMod.GalaxyLevel(CUInt(InputLevel.Width), CUInt(InputLevel.Height))
+                Dim OutputLevel As New FMod.GalaxyLevel(InputLevel.Width, InputLevel.Height)
                 Dim CounterW As Integer, CounterH As Integer
                 For CounterH = 1 To OutputLevel.Height
                     For CounterW = 1 To OutputLevel.Width
@@ -388,7 +388,7 @@ Module Main
             ' closed with "}" and "~.".
             sw.WriteLine("VERSION v2.3.2")
             sw.WriteLine("Core")
-            DirectCast(AdepsCfg, Abiathar.Interop.FleexConfig).Save(sw)
+            AdepsCfg.Save(sw)
             sw.WriteLine("}")
             sw.WriteLine("~.")
             sw.Dispose()
@@ -411,7 +411,7 @@ Module Main
             ' there and this read order must stay in step.
             sr.ReadLine()
             sr.ReadLine()
-            DirectCast(AdepsCfg, Abiathar.Interop.FleexConfig).Load(sr)
+            AdepsCfg.Load(sr)
         End Using
         Console.WriteLine("OK.")
 
@@ -484,8 +484,7 @@ Module Main
         Dim ThisBmp As New Bitmap(Bitmap.Width, Bitmap.Height)
         For CWidth As Long = 0 To Bitmap.Width - 1
             For CHeight As Long = 0 To Bitmap.Height - 1
-                ' Any non-zero mask value, or True, counts as masked and becomes transparent.
-                If CBool(0 - Bitmap.Masked(CWidth, CHeight)) Then
+                If Bitmap.Masked(CWidth, CHeight) Then
                     ' This pixel is MASKED!!!
                     ThisBmp.SetPixel(CWidth, CHeight, Color.Transparent)
                 Else
